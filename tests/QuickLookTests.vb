@@ -109,16 +109,17 @@ Public Class QuickLookTests
 
     <Fact>
     Public Sub AddNewStoresTheTrimmedItemWithTheListsTypeAndUserField()
+        Store(8024, "Family of Ann", "Aunt")
         Dim form = Open(8024, "Family of Ann", True)
         Assert.Equal("Add Item", Answer(AddressOf form.btnAddNew.PerformClick, "OK", "  Cousin twice removed on the mother's side "))
-        Dim row = Stored(8024).Single()
-        Assert.Equal("Cousin twice removed on the mo", row("QItem"))
-        Assert.Equal("Family of Ann", row("UserField"))
-        Assert.NotEqual(Guid.Empty, row("AssignID"))
-        Assert.Equal({"Cousin twice removed on the mo"}, Items(form))
+        Dim rows = Stored(8024)
+        Assert.Equal({"Aunt", "Cousin twice removed on the mo"}, rows.Select(Function(r) r("QItem")))
+        Assert.Equal("Family of Ann", rows(1)("UserField"))
+        Assert.NotEqual(rows(0)("AssignID"), rows(1)("AssignID"))
+        Assert.Equal({"Aunt", "Cousin twice removed on the mo"}, Items(form))
 
         Answer(AddressOf form.btnAddNew.PerformClick, "OK", "   ")
-        Assert.Single(Stored(8024))
+        Assert.Equal(2, Stored(8024).Length)
     End Sub
 
     <Fact>

@@ -129,6 +129,7 @@ Namespace Global.DevExpress.XtraGrid
             .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         Private WithEvents FilterRow As New TextBox With {.Dock = DockStyle.Top, .Visible = False}
         Private Source As Object
+        Private WithEvents BoundList As IBindingList
         Private Initializing As Boolean
         Public Property MainView As Views.Base.BaseView
         Public ReadOnly Property ViewCollection As New List(Of Views.Base.BaseView)
@@ -169,7 +170,20 @@ Namespace Global.DevExpress.XtraGrid
                 FilterRow.Visible = view.OptionsView.ShowAutoFilterRow
             End If
             Rows.DataSource = Source
+            BoundList = TryCast(Source, IBindingList)
             ApplyFilter()
+        End Sub
+
+        ''' <summary>
+        ''' Keeps the data source's current row on the grid's: a row that AddNew adds becomes current,
+        ''' and after a removal, the row that the grid moves to.
+        ''' </summary>
+        Private Sub FollowList(sender As Object, e As ListChangedEventArgs) Handles BoundList.ListChanged
+            If e.ListChangedType = ListChangedType.ItemAdded AndAlso TryCast(BoundList(e.NewIndex), DataRowView)?.IsNew Then
+                BindingContext(Source).Position = e.NewIndex
+            ElseIf e.ListChangedType = ListChangedType.ItemDeleted AndAlso Rows.CurrentRow IsNot Nothing Then
+                BindingContext(Source).Position = Rows.CurrentRow.Index
+            End If
         End Sub
 
         Private Sub ApplyFilter() Handles FilterRow.TextChanged, Rows.DataBindingComplete

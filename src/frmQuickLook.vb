@@ -28,9 +28,7 @@ Public Class frmQuickLook
         Catch ex As Exception
             Dim msg As String = ex.Message & vbCrLf & vbCrLf & "Sub: LoadandConnect" & vbCrLf & vbCrLf & MainConnect
             MessageBox.Show(msg, "Data load error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            ' Exiting here leaves no filter or sort on the binding source, so rows of every type
-            ' would show.
-            Exit Sub
+            ' The filter and sort below are still set, so a later load shows only this type's rows.
         End Try
         bsQuickAssign.Sort = "QItem"
         QkType = dQuickType
@@ -137,6 +135,9 @@ Public Class frmQuickLook
             gridQuickAssign.DataSource = bsQuickAssign
 
         Catch ex As Exception
+            ' The row that could not be stored leaves the table, and the grid is bound again.
+            drv.Row.RejectChanges()
+            gridQuickAssign.DataSource = bsQuickAssign
             MessageBox.Show(ex.Message, "Add Item Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -232,9 +233,7 @@ Public Class frmQuickLook
             Me.taQuickAssign.Update(Me.MCMainDataSet.QuickAssign)
             HasChanges = False
         Catch ex As Exception
-            If InStr(ex.Message, "DeleteCommand") < 1 Then
-                MessageBox.Show(ex.Message, "Update Record Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            End If
+            MessageBox.Show(ex.Message, "Update Record Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
     Private Sub btnAccept_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnAccept.Click

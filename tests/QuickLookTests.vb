@@ -31,8 +31,8 @@ Public Class QuickLookTests
 
     ''' <summary>
     ''' Runs what opens a modal dialog and answers the dialog as a user: types text into its text box
-    ''' and clicks the button with the given caption. Returns the dialog's caption, or Nothing when no
-    ''' dialog opened.
+    ''' and clicks the button with the given caption. A dialog without that button is left to another
+    ''' Answer. Returns the dialog's caption, or Nothing when no such dialog opened.
     ''' </summary>
     Private Shared Function Answer(open As Action, button As String, Optional text As String = Nothing) As String
         Dim caption As String = Nothing
@@ -40,14 +40,14 @@ Public Class QuickLookTests
             AddHandler timer.Tick,
                 Sub()
                     Dim dialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal)
-                    If dialog Is Nothing Then Return
+                    Dim target = dialog?.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = button)
+                    If target Is Nothing Then Return
                     timer.Stop()
                     caption = dialog.Text
                     For Each box In dialog.Controls.OfType(Of TextBox)
                         box.Text = text
                     Next
-                    Dim target = dialog.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = button)
-                    If target Is Nothing Then dialog.Close() Else target.PerformClick()
+                    target.PerformClick()
                 End Sub
             timer.Start()
             open()
@@ -123,13 +123,17 @@ Public Class QuickLookTests
     End Sub
 
     <Fact>
-    Public Sub RemoveDeletesTheItemOnYesAndKeepsItOnNo()
+    Public Sub RemoveDeletesTheItemOnYesKeepsItOnNoAndShowsADeleteThatFails()
         Store(3035, Nothing, "Box", "Crate")
         Dim form = Open(3035, "Units")
+        Dim other = Open(3035, "Units")
         Assert.Equal("Warning", Answer(AddressOf form.btnRemove.PerformClick, "No"))
         Assert.Equal(2, Stored(3035).Length)
         Answer(AddressOf form.btnRemove.PerformClick, "Yes")
         Assert.Equal({"Crate"}, Stored(3035).Select(Function(r) r("QItem")))
+
+        ' The other list still holds Box, which the database no longer has: its delete fails, and says so.
+        Assert.Equal("Update Record Error", Answer(Sub() Answer(AddressOf other.btnRemove.PerformClick, "Yes"), "OK"))
     End Sub
 
     <Fact>

@@ -120,7 +120,7 @@ Public Class frmQuickLook
         Try
             drv = CType(bsQuickAssign.Current, DataRowView)
             ' The key is created here, not by the database.
-            drv("AssignID") = CType(System.Guid.NewGuid, Guid)
+            drv("AssignID") = System.Guid.NewGuid()
             ' QItem is cut to 30 characters.
             drv("QItem") = Mid(NewString, 1, 30)
             drv("ItemType") = QkType

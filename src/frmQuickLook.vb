@@ -159,10 +159,8 @@ Public Class frmQuickLook
         If bsQuickAssign.Current Is Nothing Then Exit Sub
         Dim drv As DataRowView = CType(bsQuickAssign.Current, DataRowView)
         Dim OverWrite As DialogResult
-        Dim QuickType As Short
         Dim ItemString As String
         ItemString = CType(drv("QItem"), String)
-        QuickType = CType(drv("ItemType"), Short)
         Dim Msg As String = "Do you really want to delete the selected item?" & vbCrLf & vbCrLf & ItemString
         Try
             OverWrite = MessageBox.Show(Msg, "Warning", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
@@ -179,7 +177,7 @@ Public Class frmQuickLook
         Dim myItemDT As DataTable
         Dim myItemCommand As SqlCommand
         Dim myItemconnection As SqlConnection
-        Dim myXpr, delCmd As String
+        Dim delCmd As String
         Dim selCmd As String = ""
         Dim ItemRow As DataRow
         Dim BaseConnection As String
